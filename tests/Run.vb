@@ -12,9 +12,13 @@ Module Run
         context.SerieValues("CtMaxICplus") = 30.0
         context.SerieValues("FailurePos") = "+"
         context.SerieValues("FailureNeg") = "-"
+        For Each key In {"SampleVKOComment", "SampleReorderComment", "BminusVKOComment", "NoDataErrorMessage"}
+            context.SerieValues(key & "Eng") = key & " eng"
+            context.SerieValues(key & "Rus") = key & " rus"
+        Next
         context.ChannelsInfo("mix1") = New Dictionary(Of String, ChannelInfo) From {
-            {"Green", New ChannelInfo With {.Name = "Green", .TestDetecting = "Res1", .ChannelBinding1 = "FAM", .ChannelBinding2 = "FAM"}},
-            {"Yellow", New ChannelInfo With {.Name = "Yellow", .IsVko = True, .ChannelBinding1 = "HEX", .ChannelBinding2 = "HEX"}}}
+            {"Green", New ChannelInfo With {.Name = "Green", .TestDetecting = "Res1", .ChannelBinding1 = "FAM", .ChannelBinding2 = "Green"}},
+            {"Yellow", New ChannelInfo With {.Name = "Yellow", .IsVko = True, .ChannelBinding1 = "HEX", .ChannelBinding2 = "Yellow"}}}
         Return context
     End Function
 
@@ -50,4 +54,16 @@ Module Run
     Function Res1(result As EndResult) As EnumTestResult
         Return result.TestResults("Res1")
     End Function
+
+    Function Ct(result As EndResult, channel As String) As Object
+        Return result.AdditionalMixResults("mix1").ChannelResults(channel).Results("Ct")
+    End Function
+
+    Sub AssertRes1(expected As String, isError As Boolean, message1 As String, message2 As String, result As EndResult)
+        Dim res = Res1(result)
+        Assert.Equal(expected, res.Result)
+        Assert.Equal(isError, res.IsError)
+        Assert.Equal(message1, res.ErrorMessage1)
+        Assert.Equal(message2, res.ErrorMessage2)
+    End Sub
 End Module
