@@ -1,6 +1,4 @@
 Public Class ControlTests
-    Private Shared ReadOnly Inf As Double = Double.PositiveInfinity
-
     Private Shared Function RateControls(kind As String, ParamArray wells As (Double, Double)()) As List(Of EndResult)
         Dim context = NewContext()
         For Each well In wells

@@ -3,6 +3,8 @@
 ''' Res1, Yellow is the VKO) and wells in FilteredMeasuredValues, the set the plug-in rates.
 ''' </summary>
 Module Run
+    Public ReadOnly Inf As Double = Double.PositiveInfinity
+
     Function NewContext() As CalculationContext
         Dim context As New CalculationContext()
         context.SerieValues("CtMin_Res1") = 33.0

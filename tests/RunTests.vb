@@ -1,6 +1,4 @@
 Public Class RunTests
-    Private Shared ReadOnly Inf As Double = Double.PositiveInfinity
-
     <Fact>
     Sub RunWithoutCtIsNoData()
         Dim context = NewContext()

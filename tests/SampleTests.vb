@@ -1,6 +1,4 @@
 Public Class SampleTests
-    Private Shared ReadOnly Inf As Double = Double.PositiveInfinity
-
     <Fact>
     Sub RatesSampleByRes1AndVko()
         Dim context = NewContext()
