@@ -24,24 +24,24 @@ Module Run
         Return context
     End Function
 
-    ''' <summary>A well of mix1 with the given Ct values; a Nothing Ct leaves the key out.</summary>
-    Function Fill(Of T As {WellValues, New})(green As Double?, yellow As Double?) As T
+    ''' <summary>A well of mix1 with the given Green and Yellow Ct.</summary>
+    Function Fill(Of T As {WellValues, New})(green As Double, yellow As Double) As T
         Dim well As New T()
         Dim point As New PointValues()
         For Each channel In {("Green", green), ("Yellow", yellow)}
             Dim values As New ChannelValues()
-            If channel.Item2.HasValue Then values.Values("Ct") = channel.Item2.Value
+            values.Values("Ct") = channel.Item2
             point.Channels(channel.Item1) = values
         Next
         well.Points("mix1") = point
         Return well
     End Function
 
-    Sub AddSample(context As CalculationContext, green As Double?, yellow As Double?)
+    Sub AddSample(context As CalculationContext, green As Double, yellow As Double)
         context.FilteredMeasuredValues.Samples.Add(Fill(Of SampleValues)(green, yellow))
     End Sub
 
-    Sub AddControl(context As CalculationContext, kind As String, green As Double?, yellow As Double?)
+    Sub AddControl(context As CalculationContext, kind As String, green As Double, yellow As Double)
         If Not context.FilteredMeasuredValues.ReagentValues.ContainsKey(kind) Then
             context.FilteredMeasuredValues.ReagentValues(kind) = New List(Of WellValues)
         End If
