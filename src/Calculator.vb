@@ -1264,8 +1264,8 @@ Public Class Calculator
                     End If
                 Next
             End If
-            ' OK rule. A VKO channel whose Ct lies above CtMaxVKO sets isFailure. Any
-            ' determined Ct on a channel assigned to a test sets isContamination.
+            ' OK rule. A VKO channel with no Ct, or with a Ct above CtMaxVKO, sets isFailure.
+            ' Any determined Ct on a channel assigned to a test sets isContamination.
             If (FilteredRunResults.Reagents.OK IsNot Nothing) Then
                 ReDim result.Reagents.OK(FilteredRunResults.Reagents.OK.Length - 1)
                 For i = 0 To FilteredRunResults.Reagents.OK.Length - 1
@@ -1279,11 +1279,10 @@ Public Class Calculator
                                 If (channel IsNot Nothing) Then
                                     Dim isDefineChannel = False
                                     If (channel.Info.IsVko) Then
-                                        ' With both limits set to CtMaxVKO, the state is Low,
-                                        ' High or NotDetermined, and only High is tested.
-                                        ' Example with CtMaxVKO 30: Ct 31 flags the well,
-                                        ' while Ct 30 does not, and neither does a missing Ct.
-                                        If ((GetCtState(channel.Ct, SerieValues.CtMaxVKO, SerieValues.CtMaxVKO) And CtState.High) <> 0) Then
+                                        ' As with IC+, AboveMax treats a missing VKO Ct as a
+                                        ' failure. Example with CtMaxVKO 30: Ct 31 or a missing
+                                        ' Ct flags the well, while Ct 30 does not.
+                                        If ((GetCtState(channel.Ct, SerieValues.CtMaxVKO, SerieValues.CtMaxVKO) And CtState.AboveMax) <> 0) Then
                                             isDefineChannel = True
                                             isFailure = True
                                         End If
@@ -1311,8 +1310,8 @@ Public Class Calculator
                         result.Reagents.OK(i) = CreateReagentEndResult(FilteredRunResults.Reagents.OK(i), Res1AvailableValues.Error_Contamination, True, errComment1.ToString(), errComment2.ToString())
                     Else
                         If (isFailure) Then
-                            ' A late VKO alone does not fail the OK well. It stays Ok with
-                            ' IsError False and carries the series comment in brackets, for
+                            ' A late or missing VKO alone does not fail the OK well. It stays
+                            ' Ok with IsError False and carries the series comment in brackets, for
                             ' example "(text)", in place of the channel list.
                             result.Reagents.OK(i) = CreateReagentEndResult(FilteredRunResults.Reagents.OK(i), Res1AvailableValues.Ok, False, String.Format("({0})", SerieValues.BminusVKOCommentEng), String.Format("({0})", SerieValues.BminusVKOCommentRus))
                         Else

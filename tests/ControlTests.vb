@@ -27,10 +27,11 @@ Public Class ControlTests
 
     <Fact>
     Sub RatesOK()
-        Dim wells = RateControls("OK", (Inf, 25.0), (Inf, 31.0), (25.0, 25.0))
+        Dim wells = RateControls("OK", (Inf, 25.0), (Inf, 31.0), (25.0, 25.0), (Inf, Inf))
         AssertRes1("Ok", False, "", "", wells(0))
         AssertRes1("Ok", False, "(BminusVKOComment eng)", "(BminusVKOComment rus)", wells(1))
         AssertRes1("Error_Contamination", True, "(FAM+)", "(Green+)", wells(2))
+        AssertRes1("Ok", False, "(BminusVKOComment eng)", "(BminusVKOComment rus)", wells(3))
     End Sub
 
     <Fact>
