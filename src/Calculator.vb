@@ -1169,27 +1169,27 @@ Public Class Calculator
         ' Completed is the default and changes only to NoData below. Control failures and
         ' contamination are reported per control well and do not change the run status.
         result.RunStatus = E_RunStatus.Completed
-        Dim tmpCheck = False
+        Dim anyCtDetermined = False
         ' Or instead of OrElse means all four control groups are checked even after one has
         ' returned True. The checks have no side effects, so this only affects the work done.
         ' A Nothing control array counts as having no Ct.
-        tmpCheck = tmpCheck Or CheckCtForNotNull(FilteredRunResults.Reagents.Kminus)
-        tmpCheck = tmpCheck Or CheckCtForNotNull(FilteredRunResults.Reagents.Kplus)
-        tmpCheck = tmpCheck Or CheckCtForNotNull(FilteredRunResults.Reagents.OK)
-        tmpCheck = tmpCheck Or CheckCtForNotNull(FilteredRunResults.Reagents.ICplus)
+        anyCtDetermined = anyCtDetermined Or CheckCtForNotNull(FilteredRunResults.Reagents.Kminus)
+        anyCtDetermined = anyCtDetermined Or CheckCtForNotNull(FilteredRunResults.Reagents.Kplus)
+        anyCtDetermined = anyCtDetermined Or CheckCtForNotNull(FilteredRunResults.Reagents.OK)
+        anyCtDetermined = anyCtDetermined Or CheckCtForNotNull(FilteredRunResults.Reagents.ICplus)
         Dim sampleIndex = 0
         ' This check runs after the MinCtParam cut. A run in which every Ct was at or below
         ' the user limits is therefore reported as NoData. The loop does not start if a
         ' control already had a Ct, and it stops at the first sample with a determined Ct.
         ' FilteredRunResults.Samples must not be Nothing.
-        While (sampleIndex < FilteredRunResults.Samples.Length And tmpCheck = False)
-            tmpCheck = tmpCheck Or CheckCtForNotNull(FilteredRunResults.Samples(sampleIndex))
+        While (sampleIndex < FilteredRunResults.Samples.Length And anyCtDetermined = False)
+            anyCtDetermined = anyCtDetermined Or CheckCtForNotNull(FilteredRunResults.Samples(sampleIndex))
             sampleIndex = sampleIndex + 1
         End While
         ' In the NoData case the control and sample arrays of the result stay Nothing.
         ' Calculate then returns no per-well results at all, only the status and the two
         ' series messages.
-        If (tmpCheck = False) Then
+        If (anyCtDetermined = False) Then
             result.RunStatus = E_RunStatus.NoData
             result.RunComment1 = SerieValues.NoDataErrorMessageEng
             result.RunComment2 = SerieValues.NoDataErrorMessageRus
