@@ -1974,10 +1974,10 @@ Public Class Calculator
     '''<param name="measureValues">Значения сигналов флуоресценции в каналах и точек анализа лунки с образцом.</param>
     '''<param name="serieValues">Параметры серии.</param>
     Public Sub CalculateSampleResult(ByRef sampleResult As EndResultData, measureValues As MeasureData, serieValues As SerieData)
-        ' b becomes True when the sample shows that amplification worked in the well. That
+        ' isValid becomes True when the sample shows that amplification worked in the well. That
         ' means either its VKO Ct is at or below CtMaxVKO, or its Res1 channel is Positive.
         ' Without either, the sample ends Invalid.
-        Dim b = False
+        Dim isValid = False
 
         ' для всех каналов точки/лунки
         For Each point In measureValues.All.Values
@@ -1989,7 +1989,7 @@ Public Class Calculator
                         ' Every channel here must have Info set, since it is read without a
                         ' check.
                         If ((GetCtState(channel.Ct, serieValues.CtMaxVKO, serieValues.CtMaxVKO) And CtState.Low) <> 0) Then
-                            b = True
+                            isValid = True
                         End If
                     Else
                         If (Not String.IsNullOrEmpty(channel.Info.TestDetecting)) Then
@@ -2001,7 +2001,7 @@ Public Class Calculator
                                 ' a missing Ct gives Negative.
                                 Dim state = GetCtState(channel.Ct, serieValues.CtMin_Res1, serieValues.CtMax_Res1)
                                 If (0 <> (state And CtState.Low)) Then
-                                    b = True
+                                    isValid = True
                                     ' A positive target also makes the sample valid, so a
                                     ' sample with a strong Res1 signal and a failed VKO is
                                     ' still Positive.
@@ -2026,7 +2026,7 @@ Public Class Calculator
         ' Invalid overwrites Result, IsError and both messages set above. A Controversial or
         ' Negative sample with a failed VKO therefore ends Invalid with the VKO comment. A
         ' sample with no channels at all also ends here.
-        If (Not b) Then
+        If (Not isValid) Then
             SetEndResult(sampleResult, Res1AvailableValues.Invalid, True, serieValues.SampleVKOCommentEng, serieValues.SampleVKOCommentRus)
         End If
     End Sub
