@@ -1637,8 +1637,7 @@ Public Class Calculator
         ' of type MeasureData() is filtered without being listed here. A new control kind must
         ' be added as a public field, not a property, to be cut, because GetFields returns
         ' fields only.
-        Dim tp As Type = FilteredRunResults.Reagents.[GetType]()
-        Dim reagentFields As System.Reflection.FieldInfo() = tp.GetFields()
+        Dim reagentFields As System.Reflection.FieldInfo() = FilteredRunResults.Reagents.GetType().GetFields()
         For Each finfo In reagentFields
             ' TryCast yields Nothing in two cases, and both are skipped. One is a field of
             ' another type. The other is a control array left Nothing because the run had no
