@@ -609,7 +609,7 @@ Public Class Calculator
             j = j + 1
         Next
 
-        '6 Заполняем фильтротванные значения контрольных образцов.
+        '6 Заполняем фильтрованные значения контрольных образцов.
         Dim FilteredRunResults As New RunResultsData()
         ' This is the set ExecuteCalculate rates. FilterCt changes its Ct values in place
         ' before any check.
@@ -802,7 +802,7 @@ Public Class Calculator
             Next
         End If
 
-        '7 Заполняем фильтротванные значения образцов.
+        '7 Заполняем фильтрованные значения образцов.
         ReDim FilteredRunResults.Samples(context.FilteredMeasuredValues.Samples.Count - 1)
         ' k keeps the input order, so entry i of SamplesResults belongs to this sample i.
         Dim k = 0
@@ -872,7 +872,7 @@ Public Class Calculator
         '8 Вычисляем результаты.
         Dim erd = ExecuteCalculate(serieData, PrimaryRunResults, ProcessedRunResults, FilteredRunResults)
 
-        '9 Реузльтаты на отправку.
+        '9 Результаты на отправку.
         Dim result As New CalculationLib.ResultContext()
         ' In a NoData run both messages come from NoDataErrorMessageEng and
         ' NoDataErrorMessageRus; otherwise they stay Nothing.
@@ -1660,7 +1660,7 @@ Public Class Calculator
     '''Проверяет на заполненность значения Ct в каналах лунки.
     '''</summary>
     '''<param name="repeatsMeasureData">Значения фоновой флуоресценции в каналах всех точек анализа лунки с повторами.</param>
-    '''<returns>Признак того, что хотя бы одно значение Ct было определеноr. Возвращаемое значение !!!сомнительное!!!</returns>
+    '''<returns>Признак того, что хотя бы одно значение Ct было определено. Возвращаемое значение !!!сомнительное!!!</returns>
     Public Function CheckCtForNotNull(ByVal repeatsMeasureData As MeasureData()) As Boolean
         If (repeatsMeasureData Is Nothing) Then
             Return False
@@ -1677,7 +1677,7 @@ Public Class Calculator
     '''Проверяет на заполненность значения Ct в каналах лунки.
     '''</summary>
     '''<param name="measureData">Значения фоновой флуоресценции в каналах всех лунок.</param>
-    '''<returns>Признак того, что хотя бы одно значение Ct было определеноr. Возвращаемое значение !!!сомнительное!!!</returns>
+    '''<returns>Признак того, что хотя бы одно значение Ct было определено. Возвращаемое значение !!!сомнительное!!!</returns>
     Public Function CheckCtForNotNull(ByVal measureData As MeasureData) As Boolean
         For Each point In measureData.All.Values
             If (point IsNot Nothing) Then
